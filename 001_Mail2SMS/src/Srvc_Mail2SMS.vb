@@ -55,8 +55,6 @@ Public Class Srvc_Mail2SMS
     Friend WithEvents EventLog1 As System.Diagnostics.EventLog
     Private Timer1 As New System.Timers.Timer
     Private Webservices4sendingSMS As New WS_SendSms.sendSms
-    Dim Country As String
-    Dim website As String
     Protected Overrides Sub OnStart(ByVal args() As String)
 
         AddHandler Timer1.Elapsed, AddressOf OnElapsedTime
@@ -278,6 +276,8 @@ Public Class Srvc_Mail2SMS
 
     Private Function ParseXML(ByVal len As Integer, ByVal tono As String, ByVal Typ As Integer) As String
 
+        Dim Country As String = Nothing
+        Dim website As String = Nothing
         Dim doc As New System.Xml.XmlDocument
         doc.XmlResolver = Nothing
         doc.Load("Settings.xml")
@@ -377,8 +377,7 @@ Public Class Srvc_Mail2SMS
             Dim data As String = ""
 
             Do
-                s.Read(chr, 0, chr.Length)
-                data = data & System.Text.Encoding.ASCII.GetString(chr)
+                data = data & System.Text.Encoding.ASCII.GetString(chr, 0, s.Read(chr, 0, chr.Length))
                 Array.Clear(chr, 0, chr.Length)
 
                 System.Threading.Thread.Sleep(250)
