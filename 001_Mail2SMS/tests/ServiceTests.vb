@@ -45,10 +45,10 @@ Public Class ServiceTests
         WaitFor(Function() Mailbox("mail2sms").Contains(subject))
     End Sub
 
-    ' Starts the service under mono-service in a folder of its own, waits until stopWhen holds, stops it
-    ' with SIGTERM (OnStop runs the last pass) and returns its event log entries
+    ' Starts the service under mono-service in a folder of its own, waits until its timer has run passesBeforeStop
+    ' passes, stops it with SIGTERM (OnStop runs the last pass) and returns its event log entries
     Private Shared Function RunService(Optional configure As Func(Of String, String) = Nothing,
-                                       Optional stopWhen As Func(Of Boolean) = Nothing) As String
+                                       Optional passesBeforeStop As Integer = 0) As String
         Dim dir = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         File.Copy(Path.Combine(Here, "Mail2SMS.exe"), Path.Combine(dir, "Mail2SMS.exe"))
@@ -58,13 +58,14 @@ Public Class ServiceTests
         Dim start As New ProcessStartInfo("mono-service", "--debug -l:service.lock Mail2SMS.exe") With {
             .WorkingDirectory = dir, .UseShellExecute = False}
         start.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(dir, "eventlog")
+        Dim log = Path.Combine(dir, "eventlog", "Email2SMSLog")
         Using service = Process.Start(start)
             Threading.Thread.Sleep(3000) ' mono-service takes SIGTERM once the service has started
-            If stopWhen IsNot Nothing Then WaitFor(stopWhen, 90)
+            WaitFor(Function() Directory.GetFiles(log, "*.log").Length >= passesBeforeStop, 90)
             Process.Start("kill", "-TERM " & service.Id).WaitForExit()
             Assert.True(service.WaitForExit(60000), "the service did not stop")
         End Using
-        Return String.Join(vbLf, Directory.GetFiles(Path.Combine(dir, "eventlog", "Email2SMSLog"), "*.log").Select(AddressOf File.ReadAllText))
+        Return String.Join(vbLf, Directory.GetFiles(log, "*.log").Select(AddressOf File.ReadAllText))
     End Function
 
     <Fact>
@@ -73,7 +74,7 @@ Public Class ServiceTests
         Dim subject = Guid.NewGuid().ToString("N")
         Deliver("447700900123@sms.example", subject)
 
-        Dim summary = RunService(stopWhen:=Function() Outbox().Contains(subject))
+        Dim summary = RunService(passesBeforeStop:=1)
 
         Dim sms = Outbox().Split(ControlChars.Lf).Single(Function(line) line.Contains(subject))
         Assert.Contains("""FromName"": ""Alice """, sms)
