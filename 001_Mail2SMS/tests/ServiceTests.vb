@@ -37,7 +37,7 @@ Public Class ServiceTests
         Next
     End Sub
 
-    ' Mails from Alice through postfix and waits until the mail waits in the polled mailbox
+    ' Mails from Alice through postfix and waits until the mail lands in the polled mailbox
     Private Shared Sub Deliver(toAddress As String, subject As String)
         Using smtp As New Net.Mail.SmtpClient("127.0.0.1", 25)
             smtp.Send("Alice <alice@localhost>", toAddress, subject, "Hello SMS " & subject)
