@@ -59,20 +59,24 @@ Public Class Srvc_Mail2SMS
 
         AddHandler Timer1.Elapsed, AddressOf OnElapsedTime
 
-        Timer1.Interval = 60000 * (CType(1 & ConfigurationManager.AppSettings("RecursiveOnce"), Integer))
+        Timer1.Interval = 60000 * (CType(ConfigurationManager.AppSettings("RecursiveOnce"), Integer))
 
         Timer1.Enabled = True
     End Sub
 
     Private Sub OnElapsedTime(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
-        ConvertMail2SMS(2)
+        SyncLock Timer1
+            ConvertMail2SMS(2)
+        End SyncLock
 
     End Sub
 
     Protected Overrides Sub OnStop()
         Timer1.Enabled = False
-        ConvertMail2SMS(2)
+        SyncLock Timer1
+            ConvertMail2SMS(2)
+        End SyncLock
     End Sub
 
     Public Sub New()
@@ -146,13 +150,13 @@ Public Class Srvc_Mail2SMS
                             ToNumber = getMailFormat(str)
                             transcript = transcript & "To  " & ToNumber & " " & vbCrLf
 
-                            If ToNumber.Split(Convert.ToChar("@"))(1).Trim = _
+                            If ToNumber.Contains("@") AndAlso ToNumber.Split(Convert.ToChar("@"))(1).Trim = _
                             ConfigurationManager.AppSettings("MailDomain2Process") Then
                                 transcript = transcript & "To number contain  " & ConfigurationManager.AppSettings("MailDomain2Process") & " " & vbCrLf & " "
                                 FromNumber = ToNumber.Split(Convert.ToChar("@"))(0).Trim
                                 Len = Strings.Len(FromNumber)
                                 prefix = FromNumber
-                                prefix = prefix.ToString.Substring(0, 4)
+                                prefix = Strings.Left(prefix, 4)
                                 transcript = transcript & "Mobile length " & Len & " " & vbCrLf & " "
                                 transcript = transcript & "Prefix " & prefix & " " & vbCrLf & " "
 
@@ -176,7 +180,7 @@ Public Class Srvc_Mail2SMS
                                                                             FromNumber, _
                                                                             msgs(i).Body, _
                                                                             ParseXML(Len, prefix, 1))
-                                        transcript = transcript & "From : " & msgs(i).From & " To :   " & msgs(i).From & " Subject : " & msgs(i).Subject & " Locale : " & ParseXML(Len, prefix, 1)
+                                        transcript = transcript & "From : " & msgs(i).From & " To :   " & msgs(i).To & " Subject : " & msgs(i).Subject & " Locale : " & ParseXML(Len, prefix, 1)
                                         transcript = transcript & "Successfully sent message to " & FromNumber & " " & vbCrLf & " "
 
                                         p3.DeleteMessage(msgs(i))
@@ -188,8 +192,8 @@ Public Class Srvc_Mail2SMS
                                         Catch Ex As Exception
                                             transcript = transcript & "Error sending mail notification Exception : " & Ex.Message.ToString & " " & vbCrLf
                                         End Try
+                                        p3.DeleteMessage(msgs(i))
                                     End If
-                                    p3.DeleteMessage(msgs(i))
                                 Catch Ex As Exception
                                     transcript = transcript & " Error sending Message- " & Ex.Message.ToString & " " & vbCrLf & " "
                                     SendMail(ConfigurationManager.AppSettings("SMTP_UserName"), GetMailAddress(msgs(i).From.Trim), _
@@ -271,6 +275,8 @@ Public Class Srvc_Mail2SMS
         smtpClient.Credentials = New System.Net.NetworkCredential(ConfigurationManager.AppSettings("SMTP_UserName"), ConfigurationManager.AppSettings("SMTP_Password"))
         smtpClient.Port = ConfigurationManager.AppSettings("SMTP_MailOutgoingPort")
         smtpClient.Send(message)
+        message.Dispose()
+        smtpClient.Dispose()
 
     End Sub
 
@@ -483,9 +489,13 @@ Public Class Srvc_Mail2SMS
         End Function
 
         Public Function logoff() As String
-            If Cnct Then
-                Return SendCmd("QUIT")
-            End If
+            Try
+                If Cnct Then
+                    Return SendCmd("QUIT")
+                End If
+            Finally
+                t.Close()
+            End Try
         End Function
 
         Private Function SendCmd(ByVal Cmd As String) As String

@@ -95,12 +95,15 @@ Public Class ServiceTests
         Dim id = Guid.NewGuid().ToString("N")
         Deliver("447900000001@sms.example", "dead route " & id)
         Deliver("449900000001@sms.example", "no route " & id)
+        Deliver("12@sms.example", "short number " & id)
         Deliver("mail2sms@localhost", "other domain " & id)
 
         Dim summary = RunService()
 
         Assert.Contains("No URL found for 449900000001", summary)
         Assert.DoesNotContain("no route " & id, Outbox())
+        Assert.Contains("no route " & id, Mailbox("mail2sms"))
+        Assert.Contains("No URL found for 12", summary)
         Assert.Contains("To number doesnt contain  sms.example", summary)
         Assert.Contains("other domain " & id, Mailbox("mail2sms"))
         WaitFor(Function() Mailbox("alice").Contains("Subject: Message sending failed"))

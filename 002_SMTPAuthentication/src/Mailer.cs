@@ -30,10 +30,10 @@ namespace SMTPAuthentication
 								string serverName, int port )
 		{
 			Smtp = new SmtpServer();
-			if(!Connect(serverName,port))return false;
+			if(!Connect(serverName,port)){Smtp.DisConnect();return false;}
 			if(AUTH_Name.Length + AUTH_Password.Length > 0)
-				if(!AuthLogin(AUTH_Name,AUTH_Password))return false;
-			if(!SendMessage(from,to,subject,message,format))return false;
+				if(!AuthLogin(AUTH_Name,AUTH_Password)){Smtp.DisConnect();return false;}
+			if(!SendMessage(from,to,subject,message,format)){Smtp.DisConnect();return false;}
 			if(!Disconnect())return false;
 			return true;
 		}
@@ -108,6 +108,8 @@ namespace SMTPAuthentication
 				from = StripLineBreaks(from);
 				to = StripLineBreaks(to);
 				subject = StripLineBreaks(subject);
+				// a body line that starts with a dot gets one more, so that the server ends the data only at the final "."
+				message = ("\n" + message).Replace("\n.", "\n..").Substring(1);
 				SendCommand("MAIL FROM: " + from ,"250");
 				SendCommand("RCPT TO: " + to ,"250");
 				SendCommand("DATA" ,"354");

@@ -48,9 +48,9 @@ namespace SMTPAuthentication.Tests
 		public void TextFormatSendsTheBodyAsItIsWithoutContentType()
 		{
 			string subject = NewSubject();
-			Assert.True(new Mailer().SendMail("alice@localhost", "bob@localhost", subject, "Qué <b>día</b>", Mailer.MailFormat.Text, "alice", "secret", "127.0.0.1", 25));
+			Assert.True(new Mailer().SendMail("alice@localhost", "bob@localhost", subject, "Qué <b>día</b>\r\n.\r\n..two dots", Mailer.MailFormat.Text, "alice", "secret", "127.0.0.1", 25));
 			string mail = Delivered(subject);
-			Assert.Contains("Qué <b>día</b>", mail);
+			Assert.Contains("Qué <b>día</b>\n.\n..two dots", mail);
 			Assert.DoesNotContain("Content-Type", mail);
 		}
 
