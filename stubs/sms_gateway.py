@@ -1,7 +1,7 @@
 #!/usr/bin/env python3
 """Stand-in for the SMS gateway's SOAP web service: no SMS gateway can be had here.
-Serves POST /sendsms.asmx on 127.0.0.1:<port>, reads the SOAP 1.1 SendSms call (namespace
-http://FreebieSMS.co.uk), appends each SMS as one JSON line to <outbox> and answers an empty
+Serves POST /sendsms.asmx on 127.0.0.1:<port>, reads the SOAP 1.1 SendSms call (namespace as in
+001_Mail2SMS/src/WS_SendSms/Reference.vb), appends each SMS as one JSON line to <outbox> and answers an empty
 SendSmsResponse. Usage: sms_gateway.py <port> <outbox>"""
 import json
 import sys
