@@ -59,7 +59,7 @@ Public Class Srvc_Mail2SMS
 
         AddHandler Timer1.Elapsed, AddressOf OnElapsedTime
 
-        Timer1.Interval = 60000 * (CType(ConfigurationManager.AppSettings("RecursiveOnce"), Integer))
+        Timer1.Interval = 60000 * CType(ConfigurationManager.AppSettings("RecursiveOnce"), Integer)
 
         Timer1.Enabled = True
     End Sub
@@ -142,7 +142,7 @@ Public Class Srvc_Mail2SMS
                         ToNumber = msgs(i).To.Trim
                         ToNumber = ToNumber.Replace(",", ";")
 
-                        Dim strTo() As String = ToNumber.Split(Convert.ToChar(";"))
+                        Dim strTo() As String = ToNumber.Split(";"c)
                         Dim ToNo As Integer = 0
                         Dim str As String
                         For ToNo = 0 To strTo.Length - 1
@@ -150,13 +150,12 @@ Public Class Srvc_Mail2SMS
                             ToNumber = getMailFormat(str)
                             transcript = transcript & "To  " & ToNumber & " " & vbCrLf
 
-                            If ToNumber.Contains("@") AndAlso ToNumber.Split(Convert.ToChar("@"))(1).Trim = _
+                            If ToNumber.Contains("@") AndAlso ToNumber.Split("@"c)(1).Trim = _
                             ConfigurationManager.AppSettings("MailDomain2Process") Then
                                 transcript = transcript & "To number contain  " & ConfigurationManager.AppSettings("MailDomain2Process") & " " & vbCrLf & " "
-                                FromNumber = ToNumber.Split(Convert.ToChar("@"))(0).Trim
+                                FromNumber = ToNumber.Split("@"c)(0).Trim
                                 Len = Strings.Len(FromNumber)
-                                prefix = FromNumber
-                                prefix = Strings.Left(prefix, 4)
+                                prefix = Strings.Left(FromNumber, 4)
                                 transcript = transcript & "Mobile length " & Len & " " & vbCrLf & " "
                                 transcript = transcript & "Prefix " & prefix & " " & vbCrLf & " "
 
@@ -170,7 +169,7 @@ Public Class Srvc_Mail2SMS
                                     wsFail = True
                                     transcript = transcript & "No URL found for " & FromNumber & _
                                     "(Length : " & Len & ") " & _
-                                    "Exception : " & Ex.Message.ToString & " " & vbCrLf
+                                    "Exception : " & Ex.Message & " " & vbCrLf
 
                                 End Try
                                 Try
@@ -190,15 +189,15 @@ Public Class Srvc_Mail2SMS
                                                     "Message sent", _
                                                     "Successfully sent message to " & FromNumber)
                                         Catch Ex As Exception
-                                            transcript = transcript & "Error sending mail notification Exception : " & Ex.Message.ToString & " " & vbCrLf
+                                            transcript = transcript & "Error sending mail notification Exception : " & Ex.Message & " " & vbCrLf
                                         End Try
                                         p3.DeleteMessage(msgs(i))
                                     End If
                                 Catch Ex As Exception
-                                    transcript = transcript & " Error sending Message- " & Ex.Message.ToString & " " & vbCrLf & " "
+                                    transcript = transcript & " Error sending Message- " & Ex.Message & " " & vbCrLf & " "
                                     SendMail(ConfigurationManager.AppSettings("SMTP_UserName"), GetMailAddress(msgs(i).From.Trim), _
                                                         "Message sending failed", _
-                                                        " Error sending Message- " & Ex.Message.ToString)
+                                                        " Error sending Message- " & Ex.Message)
                                 End Try
                             Else
 
@@ -226,8 +225,8 @@ Public Class Srvc_Mail2SMS
     Private Function getMailFormat(ByVal str As String) As String
 
         If str.IndexOf(">") > 0 Then
-            Return Strings.Left(str.Split(Convert.ToChar("<"))(1), _
-            str.Split(Convert.ToChar("<"))(1).IndexOf(">"))
+            Return Strings.Left(str.Split("<"c)(1), _
+            str.Split("<"c)(1).IndexOf(">"))
         Else
             Return str
         End If
@@ -256,8 +255,6 @@ Public Class Srvc_Mail2SMS
     End Function
 
     Public Sub SendMail(ByVal strFrom As String, ByVal strTo As String, ByVal strSubject As String, ByVal strMessage As String)
-
-        Dim mail1 As New System.Net.Mail.MailMessage
 
         Dim message As New System.Net.Mail.MailMessage( _
         New MailAddress(strFrom.Trim), _
