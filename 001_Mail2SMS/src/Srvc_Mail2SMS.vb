@@ -105,7 +105,7 @@ Public Class Srvc_Mail2SMS
             Dim FromName As String
             Dim BodyMsg As String
             Dim Len As String
-            Dim FromNumber As String
+            Dim MobileNumber As String
             Dim ToNumber As String
             Dim prefix As String
             Dim transcript As String
@@ -153,9 +153,9 @@ Public Class Srvc_Mail2SMS
                             If ToNumber.Contains("@") AndAlso ToNumber.Split("@"c)(1).Trim = _
                             ConfigurationManager.AppSettings("MailDomain2Process") Then
                                 transcript = transcript & "To number contain  " & ConfigurationManager.AppSettings("MailDomain2Process") & " " & vbCrLf & " "
-                                FromNumber = ToNumber.Split("@"c)(0).Trim
-                                Len = Strings.Len(FromNumber)
-                                prefix = Strings.Left(FromNumber, 4)
+                                MobileNumber = ToNumber.Split("@"c)(0).Trim
+                                Len = Strings.Len(MobileNumber)
+                                prefix = Strings.Left(MobileNumber, 4)
                                 transcript = transcript & "Mobile length " & Len & " " & vbCrLf & " "
                                 transcript = transcript & "Prefix " & prefix & " " & vbCrLf & " "
 
@@ -167,7 +167,7 @@ Public Class Srvc_Mail2SMS
                                     transcript = transcript & "Web Service triggered " & ParseXML(Len, prefix, 2) & "/sendsms.asmx" & vbCrLf
                                 Catch Ex As Exception
                                     wsFail = True
-                                    transcript = transcript & "No URL found for " & FromNumber & _
+                                    transcript = transcript & "No URL found for " & MobileNumber & _
                                     "(Length : " & Len & ") " & _
                                     "Exception : " & Ex.Message & " " & vbCrLf
 
@@ -176,18 +176,18 @@ Public Class Srvc_Mail2SMS
                                     If wsFail = False Then
                                         Webservices4sendingSMS.SendSms(FromName, _
                                                                             ConfigurationManager.AppSettings("DefaultFromNumber"), _
-                                                                            FromNumber, _
+                                                                            MobileNumber, _
                                                                             msgs(i).Body, _
                                                                             ParseXML(Len, prefix, 1))
                                         transcript = transcript & "From : " & msgs(i).From & " To :   " & msgs(i).To & " Subject : " & msgs(i).Subject & " Locale : " & ParseXML(Len, prefix, 1)
-                                        transcript = transcript & "Successfully sent message to " & FromNumber & " " & vbCrLf & " "
+                                        transcript = transcript & "Successfully sent message to " & MobileNumber & " " & vbCrLf & " "
 
                                         p3.DeleteMessage(msgs(i))
                                         Try
                                             SendMail(ConfigurationManager.AppSettings("SMTP_UserName"), _
                                                     GetMailAddress(msgs(i).From.Trim), _
                                                     "Message sent", _
-                                                    "Successfully sent message to " & FromNumber)
+                                                    "Successfully sent message to " & MobileNumber)
                                         Catch Ex As Exception
                                             transcript = transcript & "Error sending mail notification Exception : " & Ex.Message & " " & vbCrLf
                                         End Try
