@@ -137,9 +137,9 @@ namespace SMTPAuthentication
 			}
 		}
 
-		private void SendCommand(string commmand , string OK_Response)
+		private void SendCommand(string command , string OK_Response)
 		{
-			if(!Smtp.SendCommand(commmand))
+			if(!Smtp.SendCommand(command))
 				throw Smtp.Err;
 			if(!Smtp.ResponseOK(OK_Response))
 				throw Smtp.Err;

@@ -62,15 +62,15 @@ namespace SMTPAuthentication
 			try
 			{
 				string line = null;
-				int coins = 0;
+				int tries = 0;
 				while(line == null)
 				{
 
-					Thread.Sleep(25 * coins);
+					Thread.Sleep(25 * tries);
 
 					line = TheReader.ReadLine();
 
-					if(coins++ == 4)
+					if(tries++ == 4)
 						throw new Exception("Timeout reached waiting server response.");
 				}
 				if(!line.StartsWith(resp))
