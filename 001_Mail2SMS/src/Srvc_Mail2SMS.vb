@@ -103,7 +103,6 @@ Public Class Srvc_Mail2SMS
 
             Dim retVal As Boolean = False
             Dim FromName As String
-            Dim BodyMsg As String
             Dim Len As String
             Dim MobileNumber As String
             Dim ToNumber As String
