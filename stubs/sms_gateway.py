@@ -19,10 +19,7 @@ class SendSms(BaseHTTPRequestHandler):
     def do_POST(self):
         if self.path.lower() != '/sendsms.asmx':
             return self.send_error(404)
-        try:
-            call = ET.fromstring(self.rfile.read(int(self.headers['Content-Length']))).find('.//' + NS + 'SendSms')
-        except ET.ParseError as e:
-            return self.send_error(400, str(e))
+        call = ET.fromstring(self.rfile.read(int(self.headers['Content-Length']))).find('.//' + NS + 'SendSms')
         if call is None:
             return self.send_error(400, 'no SendSms call')
         with open(sys.argv[2], 'a', encoding='utf-8') as outbox:
